@@ -58,6 +58,32 @@ namespace Controller
         int infantAddOnEnabledIdx;
         int infantAddOnDisabledIdx;
 
+        public SystemTray()
+        {
+            imageResource = new ResourceManager("Controller.Icons", Assembly.GetExecutingAssembly());
+            running = (Icon)imageResource.GetObject("running");
+            stopped = (Icon)imageResource.GetObject("stopped");
+            error = (Icon)imageResource.GetObject("error");
+            wait = (Icon)imageResource.GetObject("wait");
+            runText = "Tobii Eye Tracker Service is running";
+            stopText = "Tobii Eye Tracker Service is stopped";
+            errorText = "Tobii Eye Tracker Service is not installed";
+            waitText = "Tobii Eye Tracker Service, please wait...";
+            serviceController = new ServiceController("Tobii Eye Tracker Service");
+
+            updateFromRegistry();
+            createMenu();
+            icon = new NotifyIcon();
+            icon.ContextMenu = menu;
+            RefreshStatus(this, EventArgs.Empty);
+            icon.Visible = true;
+
+            timer = new System.Windows.Forms.Timer();
+            timer.Interval = 2000;
+            timer.Tick += new EventHandler(RefreshStatus);
+            timer.Start();
+        }
+
         [STAThread]
         static void Main()
         {
@@ -178,6 +204,7 @@ namespace Controller
             menu.MenuItems.Add("-");
             menu.MenuItems.Add("Device Manager", new EventHandler(OnDeviceManager));
             menu.MenuItems.Add("About", new EventHandler(ShowInfo));
+            menu.MenuItems.Add("Exit", new EventHandler(Exit));
         }
         private static void OnQuit(object sender, EventArgs e)
         {
@@ -501,9 +528,9 @@ namespace Controller
                 icon.Text = errorText;
                 menu.MenuItems[infantAddOnIdx].Enabled = false;
                 menu.MenuItems[x50CfgToolIdx].Enabled = false;
-                menu.MenuItems[0].Enabled = false;
-                menu.MenuItems[1].Enabled = false;
-                menu.MenuItems[2].Enabled = false;
+                menu.MenuItems[svcCtrlIdx].Enabled = false;
+                menu.MenuItems[svcCtrlIdx + 1].Enabled = false;
+                menu.MenuItems[svcCtrlIdx + 2].Enabled = false;
                 inErrorState = true;
             }
         }

@@ -10,8 +10,8 @@ Imports Microsoft.Win32
 
 #Region "API declarations"
     Public Declare Function SendMessage Lib "user32" Alias "SendMessageA" (ByVal hwnd As Integer, ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Integer
-    Public Declare Function FindWindow Lib "user32" Alias "FindWindowA" (ByVal lpClassName As String, ByVal lpWindowName As String) As Integer
-    Private Declare Function OpenSCManager Lib "advapi32.dll" Alias "OpenSCManagerA" (ByVal lpMachineName As String, ByVal lpDatabaseName As String, ByVal dwDesiredAccess As Integer) As Integer
+    Public Declare Function FindWindow Lib "user32" Alias "FindWindowA" (<MarshalAs(UnmanagedType.LPStr)> ByVal lpClassName As String, ByVal lpWindowName As String) As Integer
+    Private Declare Function OpenSCManager Lib "advapi32.dll" Alias "OpenSCManagerA" (<MarshalAs(UnmanagedType.LPStr)> ByVal lpMachineName As String, <MarshalAs(UnmanagedType.LPStr)> ByVal lpDatabaseName As String, ByVal dwDesiredAccess As Integer) As Integer
     Private Declare Function OpenService Lib "advapi32.dll" Alias "OpenServiceA" (ByVal hSCManager As Integer, ByVal lpServiceName As String, ByVal dwDesiredAccess As Integer) As Integer
     Private Declare Function DeleteService Lib "advapi32.dll" (ByVal hService As Integer) As Integer
     Private Declare Function CloseServiceHandle Lib "advapi32.dll" (ByVal hSCObject As Integer) As Integer
