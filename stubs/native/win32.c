@@ -55,6 +55,9 @@ int CloseServiceHandle(int handle)
     return 1;
 }
 
+/* A window may go away while it is searched or sent to; Xlib's default handler would end the process. */
+static int ignore(Display *display, XErrorEvent *error) { return 0; }
+
 static Window find(Display *display, Window window, const char *title)
 {
     Window root, parent, *children, found = 0;
@@ -79,6 +82,7 @@ int FindWindowA(const char *class_name, const char *title)
     Window found;
     if (!display)
         return 0;
+    XSetErrorHandler(ignore);
     found = find(display, DefaultRootWindow(display), title);
     XCloseDisplay(display);
     return (int)found;
@@ -91,6 +95,7 @@ int SendMessageA(int hwnd, int msg, int wparam, int lparam)
     XEvent event;
     if (!display)
         return 0;
+    XSetErrorHandler(ignore);
     if (msg == WM_CLOSE) {
         memset(&event, 0, sizeof event);
         event.xclient.type = ClientMessage;
@@ -100,6 +105,7 @@ int SendMessageA(int hwnd, int msg, int wparam, int lparam)
         event.xclient.data.l[0] = XInternAtom(display, "WM_DELETE_WINDOW", False);
         event.xclient.data.l[1] = CurrentTime;
         XSendEvent(display, hwnd, False, NoEventMask, &event);
+        XSync(display, False);
     }
     XCloseDisplay(display);
     return 0;
