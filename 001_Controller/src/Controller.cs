@@ -123,6 +123,10 @@ namespace Controller
                 RegistryKey localMachine = Registry.LocalMachine;
                 RegistryKey software = localMachine.OpenSubKey("Software");
                 RegistryKey tobii = software.OpenSubKey("Tobii");
+                if (TETServer != null)
+                {
+                    TETServer.Close();
+                }
                 // Opened writable, and kept in a field for reuse by the menu handlers and
                 // ShowInfo. Opening a key under HKLM for writing is what raises the security or IO
                 // exceptions that the catches below report as missing administrator rights.
@@ -568,7 +572,7 @@ namespace Controller
                 connectedProduct.Close();
                 return;
             }
-            RegistryKey configuration = currentSerialRegKey.OpenSubKey("Configuration", true);
+            RegistryKey configuration = currentSerialRegKey.OpenSubKey("Configuration");
             if (configuration == null)
             {
                 connectedProduct.Close();

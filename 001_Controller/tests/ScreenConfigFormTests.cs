@@ -138,14 +138,21 @@ namespace Controller.Tests
         }
 
         [Fact]
-        public void C6_OkRestartsARunningService()
+        public void C6_OkAfterATrayRefreshWritesMappingAndRestartsARunningService()
         {
             Service("Running");
             X50();
             File.SetLastWriteTime(ServiceFile, DateTime.Now.AddHours(-1));
+            SystemTray tray = Tray();
 
-            Open(form => Click(form, "okButton_Click"));
+            Answer(() => Click(tray, "SetupConfig"), form =>
+            {
+                Set(form, "cmWidth", 47m);
+                Click(tray, "RefreshStatus");
+                Click(form, "okButton_Click");
+            });
 
+            Assert.Equal(470, Mapping()[2]);
             Assert.Equal("Running", ServiceStatus());
             Assert.True(File.GetLastWriteTime(ServiceFile) > DateTime.Now.AddMinutes(-1));
         }

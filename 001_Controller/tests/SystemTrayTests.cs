@@ -1,4 +1,5 @@
 using System;
+using System.Diagnostics;
 using System.Drawing;
 using System.IO;
 using System.Threading;
@@ -170,20 +171,26 @@ namespace Controller.Tests
         }
 
         [Fact]
-        public void C8_AboutShowsServerProductInfantAddOnAndOverrides()
+        public void C8_AboutShowsWhatTheServerWroteAfterTheTrayStarted_ProductInfantAddOnAndOverrides()
         {
-            Registry.LocalMachine.CreateSubKey(@"Software\Tobii\TETServer").SetValue("InterfaceVersion", "321");
+            using (RegistryKey server = Registry.LocalMachine.CreateSubKey(@"Software\Tobii\TETServer"))
+            {
+                server.SetValue("InterfaceVersion", "321");
+            }
             Service("Running");
-            Plug("3", "Tobii x50", "X50-1", "2");
+            SystemTray tray = Tray();
+            // The server stand-in as its own process, as it runs beside the tray.
+            Process.Start(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "TETServer.exe"), "3 \"Tobii x50\" X50-1 2").WaitForExit();
             Product("X50-1", "Configuration").SetValue("InfantAddOnEnabled", 2);
             Product("X50-1", "Overrides").SetValue("NativeGain", 5);
-            SystemTray tray = Tray();
+            Click(tray, "RefreshStatus");
 
             string about = Boxes(() => Click(tray, "ShowInfo"), DialogResult.OK)[0];
 
             Assert.StartsWith("Tobii Eye Tracker Service 3.2.1", about);
             Assert.Contains("Controller.exe Version: 1.0 build 34", about);
             Assert.Contains("Interface Version: 321", about);
+            Assert.Matches(@"Installed: \d{4}-\d\d-\d\d \d\d:\d\d", about);
             Assert.Contains("Product: Tobii x50 rev 2", about);
             Assert.Contains("InfantAddOn: Auto", about);
             Assert.EndsWith("NG:5/NS:d/NB:d", about);
