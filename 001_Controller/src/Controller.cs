@@ -131,6 +131,8 @@ namespace Controller
                 // ShowInfo. Opening a key under HKLM for writing is what raises the security or IO
                 // exceptions that the catches below report as missing administrator rights.
                 TETServer = tobii.OpenSubKey("TETServer", true);
+                tobii.Close();
+                software.Close();
                 tetVersion = (string)TETServer.GetValue("Version");
                 RegistryKey connectedProduct = TETServer.OpenSubKey("ConnectedProduct");
 
@@ -195,8 +197,7 @@ namespace Controller
             menu.MenuItems.Add("-");
             
             infantAddOnIdx = menu.MenuItems.Add("Infant AddOn").Index;
-            // Both sub-items share one handler, and that handler toggles the stored mode without
-            // checking which item was clicked.
+            // Both sub-items share one handler, which sets the mode of the item that was clicked.
             infantAddOnEnabledIdx = menu.MenuItems[infantAddOnIdx].MenuItems.Add("Enable", new EventHandler(EnableInfantAddOn)).Index;
             infantAddOnDisabledIdx = menu.MenuItems[infantAddOnIdx].MenuItems.Add("Disable", new EventHandler(EnableInfantAddOn)).Index;
             menu.MenuItems[infantAddOnIdx].MenuItems[infantAddOnEnabledIdx].RadioCheck = true;
@@ -221,13 +222,15 @@ namespace Controller
         /// </summary>
         private void SetupConfig(object sender, EventArgs e)
         {
-            ScreenConfigForm screenConfigForm = new ScreenConfigForm();
-            if (screenConfigForm.ShowDialog() == DialogResult.OK)
+            using (ScreenConfigForm screenConfigForm = new ScreenConfigForm())
             {
-                // restart server if it is running
-                if (serviceController.Status == ServiceControllerStatus.Running) 
+                if (screenConfigForm.ShowDialog() == DialogResult.OK)
                 {
-                    RestartService(this, EventArgs.Empty);
+                    // restart server if it is running
+                    if (serviceController.Status == ServiceControllerStatus.Running) 
+                    {
+                        RestartService(this, EventArgs.Empty);
+                    }
                 }
             }
         }
@@ -559,9 +562,8 @@ namespace Controller
                 return;
             }
             string currentSerial = (string)connectedProduct.GetValue("serial");
-            // An empty serial means no product key to read. A missing serial value would be null,
-            // and Length on null would throw.
-            if (currentSerial.Length == 0)
+            // An empty or missing serial means no product key to read.
+            if (string.IsNullOrEmpty(currentSerial))
             {
                 connectedProduct.Close();
                 return;
@@ -598,10 +600,8 @@ namespace Controller
         }
 
         /// <summary>
-        /// Toggles between ForceNo and Auto. Any other stored value, and an absent value (read as
-        /// ForceNo), is handled as follows: absent becomes Auto, while Default and ForceYes become
-        /// ForceNo. Example: a stored 3 becomes 1, and a stored 1 becomes 2. The new value is
-        /// written before the service is restarted, so the restarted server reads it.
+        /// Enable stores Auto and Disable stores ForceNo, whatever was stored before. The new value
+        /// is written before the service is restarted, so the restarted server reads it.
         /// </summary>
         private void EnableInfantAddOn(object sender, EventArgs e)
         {
@@ -612,15 +612,11 @@ namespace Controller
             RegistryKey currentSerialRegKey = TETServer.OpenSubKey(currentSerial);               
             RegistryKey configuration = currentSerialRegKey.OpenSubKey("Configuration", true);
 
-            int infantAddOnEnabled = (int)configuration.GetValue("InfantAddOnEnabled", InfantAddOnModeForceNo);
+            int infantAddOnEnabled = (int)configuration.GetValue("InfantAddOnEnabled", InfantAddOnModeAuto);
 
-            if (infantAddOnEnabled == InfantAddOnModeForceNo)
+            if (sender == menu.MenuItems[infantAddOnIdx].MenuItems[infantAddOnEnabledIdx])
             {
                 infantAddOnEnabled = InfantAddOnModeAuto;
-            }
-            else if (infantAddOnEnabled == InfantAddOnModeAuto)
-            {
-                infantAddOnEnabled = InfantAddOnModeForceNo;
             }
             else
             {
@@ -628,16 +624,21 @@ namespace Controller
             }
             if (infantAddOnEnabled == InfantAddOnModeForceNo)
             {
-                menu.MenuItems[infantAddOnIdx].MenuItems[infantAddOnDisabledIdx].RadioCheck = true;
+                menu.MenuItems[infantAddOnIdx].MenuItems[infantAddOnDisabledIdx].Checked = true;
+                menu.MenuItems[infantAddOnIdx].MenuItems[infantAddOnEnabledIdx].Checked = false;
                 this.infantAddOnEnabled = infantAddOnEnabled;
                 configuration.SetValue("InfantAddOnEnabled", infantAddOnEnabled);
             }
             else if (infantAddOnEnabled == InfantAddOnModeAuto)
             {
-                menu.MenuItems[infantAddOnIdx].MenuItems[infantAddOnEnabledIdx].RadioCheck = true;
+                menu.MenuItems[infantAddOnIdx].MenuItems[infantAddOnEnabledIdx].Checked = true;
+                menu.MenuItems[infantAddOnIdx].MenuItems[infantAddOnDisabledIdx].Checked = false;
                 this.infantAddOnEnabled = infantAddOnEnabled;
                 configuration.SetValue("InfantAddOnEnabled", infantAddOnEnabled);
             }
+            connectedProduct.Close();
+            currentSerialRegKey.Close();
+            configuration.Close();
 
             // Always restarts, even when the stored mode did not change.
             RestartService(sender, e);
@@ -656,10 +657,9 @@ namespace Controller
             sb.Append(Environment.NewLine);
             sb.Append(Environment.NewLine);
             sb.Append("Controller.exe Version: " + version + Environment.NewLine);
-            // GetValue returns null for a missing value, so ToString would throw outside the try
-            // block.
-            sb.Append("Interface Version: " + TETServer.GetValue("InterfaceVersion").ToString() + Environment.NewLine);
-            sb.Append("Installed: " + TETServer.GetValue("Installed").ToString() + Environment.NewLine);
+            // A missing key or value shows as an empty text.
+            sb.Append("Interface Version: " + TETServer?.GetValue("InterfaceVersion") + Environment.NewLine);
+            sb.Append("Installed: " + TETServer?.GetValue("Installed") + Environment.NewLine);
 
             serviceController.Refresh();
             if (serviceController.Status == ServiceControllerStatus.Running)
@@ -703,49 +703,50 @@ namespace Controller
 
                         if (currentConnectionState == ProductsConnected)
                         {                            
-                            RegistryKey connectedProduct = TETServer.OpenSubKey("ConnectedProduct", true);
-                            string currentSerial = (string)connectedProduct.GetValue("serial");
-                            RegistryKey currentSerialRegKey = TETServer.OpenSubKey(currentSerial);
-                            RegistryKey configuration = currentSerialRegKey.OpenSubKey("Configuration");
-                            RegistryKey overrides = currentSerialRegKey.OpenSubKey("Overrides");
-
-                            // -1 marks an absent value, so nothing is printed for it. Values
-                            // outside 0 to 3 print nothing either.
-                            int infantAddOnEnabled = (int)configuration.GetValue("InfantAddOnEnabled", -1);
-                            if (infantAddOnEnabled != -1)
-                            {                                
-                                if (infantAddOnEnabled == InfantAddOnModeDefault)
-                                {
-                                    sb.Append("InfantAddOn: Default" + Environment.NewLine);
-                                }
-                                if (infantAddOnEnabled == InfantAddOnModeForceNo)
-                                {
-                                    sb.Append("InfantAddOn: No" + Environment.NewLine);
-                                }
-                                if (infantAddOnEnabled == InfantAddOnModeAuto)
-                                {
-                                    sb.Append("InfantAddOn: Auto" + Environment.NewLine);
-                                }
-                                if (infantAddOnEnabled == InfantAddOnModeForceYes)
-                                {
-                                    sb.Append("InfantAddOn: Yes" + Environment.NewLine);
-                                }
-                            }
-                            // Each override prints its number, or "d" when absent. The line
-                            // appears only if at least one is set. Example: gain 5 with the others
-                            // absent prints "NG:5/NS:d/NB:d".
-                            int gain = (int)overrides.GetValue("NativeGain", -1);
-                            int shutter = (int)overrides.GetValue("NativeShutter", -1);
-                            int brightness = (int)overrides.GetValue("NativeBrightness", -1);
-                            if (gain != -1 || shutter != -1 || brightness != -1)
+                            // The keys are closed on every path, also when one of them is missing.
+                            using (RegistryKey connectedProduct = TETServer.OpenSubKey("ConnectedProduct", true))
                             {
-                                sb.AppendFormat("NG:{0}/", gain == -1 ? "d" : gain.ToString());
-                                sb.AppendFormat("NS:{0}/", shutter == -1 ? "d" : shutter.ToString());
-                                sb.AppendFormat("NB:{0}", brightness == -1 ? "d" : brightness.ToString());
+                                string currentSerial = (string)connectedProduct.GetValue("serial");
+                                using (RegistryKey currentSerialRegKey = TETServer.OpenSubKey(currentSerial))
+                                using (RegistryKey configuration = currentSerialRegKey.OpenSubKey("Configuration"))
+                                using (RegistryKey overrides = currentSerialRegKey.OpenSubKey("Overrides"))
+                                {
+                                    // -1 marks an absent value, so nothing is printed for it. Values
+                                    // outside 0 to 3 print nothing either.
+                                    int infantAddOnEnabled = (int)configuration.GetValue("InfantAddOnEnabled", -1);
+                                    if (infantAddOnEnabled != -1)
+                                    {                                
+                                        if (infantAddOnEnabled == InfantAddOnModeDefault)
+                                        {
+                                            sb.Append("InfantAddOn: Default" + Environment.NewLine);
+                                        }
+                                        if (infantAddOnEnabled == InfantAddOnModeForceNo)
+                                        {
+                                            sb.Append("InfantAddOn: No" + Environment.NewLine);
+                                        }
+                                        if (infantAddOnEnabled == InfantAddOnModeAuto)
+                                        {
+                                            sb.Append("InfantAddOn: Auto" + Environment.NewLine);
+                                        }
+                                        if (infantAddOnEnabled == InfantAddOnModeForceYes)
+                                        {
+                                            sb.Append("InfantAddOn: Yes" + Environment.NewLine);
+                                        }
+                                    }
+                                    // Each override prints its number, or "d" when absent. The line
+                                    // appears only if at least one is set. Example: gain 5 with the others
+                                    // absent prints "NG:5/NS:d/NB:d".
+                                    int gain = (int)overrides.GetValue("NativeGain", -1);
+                                    int shutter = (int)overrides.GetValue("NativeShutter", -1);
+                                    int brightness = (int)overrides.GetValue("NativeBrightness", -1);
+                                    if (gain != -1 || shutter != -1 || brightness != -1)
+                                    {
+                                        sb.AppendFormat("NG:{0}/", gain == -1 ? "d" : gain.ToString());
+                                        sb.AppendFormat("NS:{0}/", shutter == -1 ? "d" : shutter.ToString());
+                                        sb.AppendFormat("NB:{0}", brightness == -1 ? "d" : brightness.ToString());
+                                    }
+                                }
                             }
-                            connectedProduct.Close();
-                            configuration.Close();
-                            overrides.Close();
                         }
 
                     }

@@ -99,6 +99,11 @@ namespace Controller
                 {
                     components.Dispose();
                 }
+                // Only a save closes the product's Configuration key; after Cancel it is closed here.
+                if(configKey != null)
+                {
+                    configKey.Close();
+                }
             }
             base.Dispose( disposing );
         }
@@ -579,7 +584,7 @@ namespace Controller
             //Fetch serialnumber from the connected product.
             string serialNumber = (string) connectedProduct.GetValue("serial");
             
-            if(serialNumber == "") {
+            if(string.IsNullOrEmpty(serialNumber)) {
                 MessageBox.Show ("Cannot find the serial of the currently connected product, cannot configure", "Error");
                 return;
             }
@@ -636,7 +641,9 @@ namespace Controller
                 this.cmDistance.Value = (decimal)(Math.Sin((double)theta.Value*DEG_TO_RAD)*(double)this.D/10);
                 this.canConfigure = true;
                 
-            } catch (System.ArgumentNullException) {
+            } catch (System.Exception) {
+                // Also a Mapping that is not binary, or whose values lie outside the controls'
+                // ranges, ends here.
                 this.canConfigure = false;
                 MessageBox.Show("Failed to read current configuration. Report this error to support@vendor.example.",
                                 "Error", MessageBoxButtons.OK, MessageBoxIcon.Error);
@@ -853,15 +860,22 @@ namespace Controller
             // same order.
             FileStream inStream = new FileStream(configFile,FileMode.Create);
             BinaryWriter outStream = new BinaryWriter(inStream);
-            // FILEVERSION is written first so that readConfigFromFile can refuse files in a
-            // different layout.
-            outStream.Write(FILEVERSION);
-            outStream.Write(this.theta.Value);
-            outStream.Write(this.cmWidth.Value);
-            outStream.Write(this.cmHeight.Value);
-            outStream.Write(this.cmDistance.Value);
-            outStream.Close();
-            inStream.Close();
+            try {
+                // FILEVERSION is written first so that readConfigFromFile can refuse files in a
+                // different layout.
+                outStream.Write(FILEVERSION);
+                outStream.Write(this.theta.Value);
+                outStream.Write(this.cmWidth.Value);
+                outStream.Write(this.cmHeight.Value);
+                outStream.Write(this.cmDistance.Value);
+                // Closing writes the data out, so a full disk fails here too.
+                outStream.Close();
+            } catch (System.IO.IOException) {
+                MessageBox.Show("Could not save file. IO Exception occured.","IO Error", 
+                    MessageBoxButtons.OK, MessageBoxIcon.Error);
+            } finally {
+                inStream.Close();
+            }
         }
 
         private void readConfigFromFile(String configFile)

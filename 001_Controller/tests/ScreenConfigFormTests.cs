@@ -1,4 +1,5 @@
 using System;
+using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using System.Windows.Forms;
@@ -17,12 +18,20 @@ namespace Controller.Tests
         {
             Plug("3", name, "X50-1", "2");
             byte[] mapping = Stored.SelectMany(BitConverter.GetBytes).ToArray();
-            Product("X50-1", "Configuration").SetValue("Mapping", mapping);
+            using (RegistryKey configuration = Product("X50-1", "Configuration"))
+            {
+                configuration.SetValue("Mapping", mapping);
+            }
         }
 
+        // Reads Mapping from disk, through a key of its own that shares nothing with the dialog's.
         private static int[] Mapping()
         {
-            byte[] mapping = (byte[])Product("X50-1", "Configuration").GetValue("Mapping");
+            byte[] mapping;
+            using (RegistryKey configuration = Registry.LocalMachine.OpenSubKey(@"Software\Tobii\TETServer\X50-1\Configuration"))
+            {
+                mapping = (byte[])configuration.GetValue("Mapping");
+            }
             return Enumerable.Range(0, mapping.Length / 4).Select(i => BitConverter.ToInt32(mapping, i * 4)).ToArray();
         }
 
@@ -36,6 +45,14 @@ namespace Controller.Tests
             Get<NumericUpDown>(form, control).Value = value;
         }
 
+        // Another program (Mono's C# shell, a process of its own) writes the x50's Mapping.
+        private static void WriteElsewhere(int[] values)
+        {
+            string mapping = string.Join(",", values.SelectMany(BitConverter.GetBytes));
+            Process.Start("csharp", @"-e 'var key = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(@""Software\Tobii\TETServer\X50-1\Configuration"");"
+                + @" key.SetValue(""Mapping"", new byte[] { " + mapping + " }); key.Close();'").WaitForExit();
+        }
+
         // Opens the dialog from the tray; config gets the dialog (or a message box) and closes it.
         private static SystemTray Open(Action<Form> config)
         {
@@ -45,32 +62,32 @@ namespace Controller.Tests
         }
 
         [Fact]
-        public void F1_TheConnectedX50sMappingIsLoaded()
+        public void F1_TheConnectedX50sMappingIsLoaded_AlsoWhatAnotherProgramWroteAfterAnInfantAddOnClick()
         {
             Service("Stopped");
             X50();
+            SystemTray tray = Tray();
+            Get<ContextMenu>(tray, "menu").MenuItems[Get<int>(tray, "infantAddOnIdx")].MenuItems[0].PerformClick();
+            WriteElsewhere(new[] { 8, 2, 500, 300, 2000, 650, 100, 81 });
             decimal[] shown = null;
 
-            Open(form =>
+            Answer(() => Click(tray, "SetupConfig"), form =>
             {
                 shown = new[] { "theta", "cmWidth", "cmHeight", "cmDistance" }.Select(c => Value(form, c)).ToArray();
                 Click(form, "cancelButton_Click");
             });
 
             Assert.Equal(70m, shown[0]);
-            Assert.Equal(40m, shown[1]);
+            Assert.Equal(50m, shown[1]);
             Assert.Equal(30m, shown[2]);
             Assert.Equal(61.08, (double)shown[3], 2); // sin(70 degrees) * 65 cm
         }
 
-        [Fact]
-        public void F1_AnotherProductGetsItsErrorAndNothingIsWritten()
+        // Opens the dialog, answers its error box and clicks OK; returns the box's text.
+        private static string OpenWithError()
         {
-            Service("Stopped");
-            X50("Tobii 1750");
             string box = null;
             bool canConfigure = true;
-
             Open(form =>
             {
                 if (form is ScreenConfigForm)
@@ -84,10 +101,28 @@ namespace Controller.Tests
                     form.DialogResult = DialogResult.OK;
                 }
             });
-
-            Assert.Equal("You must connect a Tobii x50 to run the x50 configuration tool", box);
             Assert.False(canConfigure);
+            return box;
+        }
+
+        [Fact]
+        public void F1_AnotherProductAMissingSerialOrAnUnusableMappingGetsItsErrorAndNothingIsWritten()
+        {
+            Service("Stopped");
+            X50("Tobii 1750");
+            Assert.Equal("You must connect a Tobii x50 to run the x50 configuration tool", OpenWithError());
             Assert.Equal(Stored, Mapping());
+
+            X50();
+            Registry.LocalMachine.CreateSubKey(@"Software\Tobii\TETServer\ConnectedProduct").DeleteValue("serial");
+            Assert.Equal("Cannot find the serial of the currently connected product, cannot configure", OpenWithError());
+
+            Plug("3", "Tobii x50", "X50-1", "2");
+            byte[] wide = Stored.SelectMany(BitConverter.GetBytes).ToArray();
+            wide[9] = 100; // W = 25744 mm, wider than the width control allows
+            Product("X50-1", "Configuration").SetValue("Mapping", wide);
+            Assert.StartsWith("Failed to read current configuration.", OpenWithError());
+            Assert.Equal(wide, Product("X50-1", "Configuration").GetValue("Mapping"));
         }
 
         [Fact]
@@ -114,7 +149,7 @@ namespace Controller.Tests
         }
 
         [Fact]
-        public void F3_OkWritesMappingAndCancelLeavesIt()
+        public void F3_OkWritesMapping_CancelLeavesItAndTheNextDialogSeesAnotherProgramsChange()
         {
             Service("Stopped");
             X50();
@@ -126,15 +161,16 @@ namespace Controller.Tests
             });
             Assert.Equal(Stored, Mapping());
 
+            // Another program sets H to 320 mm; the next dialog starts from that.
+            WriteElsewhere(new[] { 8, 2, 400, 320, 2000, 650, 100, 81 });
             Open(form =>
             {
                 Set(form, "theta", 90m);
                 Set(form, "cmWidth", 50m);
-                Set(form, "cmHeight", 35.5m);
                 Set(form, "cmDistance", 60m);
                 Click(form, "okButton_Click");
             });
-            Assert.Equal(new[] { 8, 2, 500, 355, 0, 600, 100, 81 }, Mapping());
+            Assert.Equal(new[] { 8, 2, 500, 320, 0, 600, 100, 81 }, Mapping());
         }
 
         [Fact]
@@ -158,7 +194,7 @@ namespace Controller.Tests
         }
 
         [Fact]
-        public void F4_ASavedConfigurationLoadsBack_OtherVersionsAndShortFilesChangeNothing()
+        public void F4_ASavedConfigurationLoadsBack_OtherVersionsShortFilesAndAFullDiskGetTheirBoxes()
         {
             Service("Stopped");
             X50();
@@ -187,6 +223,7 @@ namespace Controller.Tests
                     afterOther = Value(form, "cmWidth");
                     Call(form, "readConfigFromFile", cutShort);
                     afterShort = Value(form, "cmWidth");
+                    Call(form, "saveConfigToFile", "/dev/full");
                 }, DialogResult.OK).ToArray();
                 Click(form, "cancelButton_Click");
             });
@@ -194,7 +231,7 @@ namespace Controller.Tests
             Assert.Equal(44.4m, loaded);
             Assert.Equal(30m, afterOther);
             Assert.Equal(30m, afterShort);
-            Assert.Equal(new[] { "Could not load file. Unknown version number.", "Could not read data. File is incomplete." }, boxes);
+            Assert.Equal(new[] { "Could not load file. Unknown version number.", "Could not read data. File is incomplete.", "Could not save file. IO Exception occured." }, boxes);
         }
 
         [Fact]

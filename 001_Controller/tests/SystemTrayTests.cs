@@ -131,7 +131,7 @@ namespace Controller.Tests
         }
 
         [Fact]
-        public void C5_InfantAddOnTogglesBetweenNoAndAutoAndRestarts()
+        public void C5_EnableSetsAutoAndDisableSetsNo_TheMenuFollowsAndTheServiceRestarts()
         {
             Service("Stopped");
             Plug("3", "Tobii x50", "X50-1", "2");
@@ -139,14 +139,18 @@ namespace Controller.Tests
             SystemTray tray = Tray();
             MenuItem infant = Items(tray)[Get<int>(tray, "infantAddOnIdx")];
 
-            Click(tray, "EnableInfantAddOn");
+            infant.MenuItems[0].PerformClick();
 
             Assert.Equal(2, Product("X50-1", "Configuration").GetValue("InfantAddOnEnabled"));
             Assert.Equal("Running", ServiceStatus());
             Assert.True(infant.MenuItems[0].Checked);
             Assert.False(infant.MenuItems[1].Checked);
 
-            Click(tray, "EnableInfantAddOn");
+            infant.MenuItems[0].PerformClick();
+            Assert.Equal(2, Product("X50-1", "Configuration").GetValue("InfantAddOnEnabled"));
+
+            Service("StartPending"); // a server that is still starting is not restarted, so no refresh sets the checks
+            infant.MenuItems[1].PerformClick();
 
             Assert.Equal(1, Product("X50-1", "Configuration").GetValue("InfantAddOnEnabled"));
             Assert.False(infant.MenuItems[0].Checked);
@@ -171,7 +175,7 @@ namespace Controller.Tests
         }
 
         [Fact]
-        public void C8_AboutShowsWhatTheServerWroteAfterTheTrayStarted_ProductInfantAddOnAndOverrides()
+        public void C8_AboutShowsAMissingValueEmptyAndWhatTheServerWroteLater_ProductInfantAddOnAndOverrides()
         {
             using (RegistryKey server = Registry.LocalMachine.CreateSubKey(@"Software\Tobii\TETServer"))
             {
@@ -179,6 +183,7 @@ namespace Controller.Tests
             }
             Service("Running");
             SystemTray tray = Tray();
+            Assert.Contains("Installed: " + Environment.NewLine, Boxes(() => Click(tray, "ShowInfo"), DialogResult.OK)[0]);
             // The server stand-in as its own process, as it runs beside the tray.
             Process.Start(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "TETServer.exe"), "3 \"Tobii x50\" X50-1 2").WaitForExit();
             Product("X50-1", "Configuration").SetValue("InfantAddOnEnabled", 2);

@@ -152,9 +152,10 @@ Imports Microsoft.Win32
         If TargetDir = "" Or TargetFileName = "" Or TargetExecName = "" Or TargetServiceDesc = "" Then
             Throw New System.Configuration.Install.InstallException(ExceptionMessageArguments)
         Else
-            'Try to connect to sc.exe in TargetDir and pass it arguments.
-            Shell(TargetDir & "sc.exe create " & Chr(34) & TargetFileName & Chr(34) & " binpath= " & Chr(34) & TargetDir & TargetExecName & Chr(34), AppWinStyle.Hide, True, 10000)
-            Shell(TargetDir & "sc.exe description " & Chr(34) & TargetFileName & Chr(34) & " " & Chr(34) & TargetServiceDesc & Chr(34), AppWinStyle.Hide, True, 10000)
+            'Try to connect to sc.exe in TargetDir and pass it arguments. Both paths are quoted, the
+            'binpath inside its argument too, because TargetDir may contain spaces.
+            Shell(Chr(34) & TargetDir & "sc.exe" & Chr(34) & " create " & Chr(34) & TargetFileName & Chr(34) & " binpath= " & Chr(34) & "\" & Chr(34) & TargetDir & TargetExecName & "\" & Chr(34) & Chr(34), AppWinStyle.Hide, True, 10000)
+            Shell(Chr(34) & TargetDir & "sc.exe" & Chr(34) & " description " & Chr(34) & TargetFileName & Chr(34) & " " & Chr(34) & TargetServiceDesc & Chr(34), AppWinStyle.Hide, True, 10000)
         End If
     End Sub
 #End Region
@@ -249,8 +250,9 @@ ErrHandler:
         ' auto option also starts the service.
         HandleRegistryUpgrade(Context.Parameters("InterfaceVersion"))
         UseStartOptions()
-        ' The controller is launched without waiting, so the commit step does not block on it.
-        Shell(TargetDir & "Controller.exe", AppWinStyle.MinimizedFocus, False)
+        ' The controller is launched without waiting, so the commit step does not block on it. The
+        ' path is quoted because TargetDir may contain spaces.
+        Shell(Chr(34) & TargetDir & "Controller.exe" & Chr(34), AppWinStyle.MinimizedFocus, False)
     End Sub
 
 
@@ -270,12 +272,12 @@ ErrHandler:
             'Try to connect to sc.exe in TargetDir and pass it arguments.
             If NewStartOption = "" Then 'We need to decide what is desired in terms of start option.
                 Log("Got start option manual")
-                Shell(TargetDir & "sc.exe config " & Chr(34) & TargetFileName & Chr(34) & " start= demand", AppWinStyle.Hide, True, 10000)
+                Shell(Chr(34) & TargetDir & "sc.exe" & Chr(34) & " config " & Chr(34) & TargetFileName & Chr(34) & " start= demand", AppWinStyle.Hide, True, 10000)
             Else
                 Log("Got start option auto")
-                Shell(TargetDir & "sc.exe config " & Chr(34) & TargetFileName & Chr(34) & " start= auto", AppWinStyle.Hide, True, 10000)
+                Shell(Chr(34) & TargetDir & "sc.exe" & Chr(34) & " config " & Chr(34) & TargetFileName & Chr(34) & " start= auto", AppWinStyle.Hide, True, 10000)
                 Log("Starting the service")
-                Shell(TargetDir & "sc.exe start " & Chr(34) & TargetFileName & Chr(34) & " ", AppWinStyle.Hide, True, 10000)
+                Shell(Chr(34) & TargetDir & "sc.exe" & Chr(34) & " start " & Chr(34) & TargetFileName & Chr(34) & " ", AppWinStyle.Hide, True, 10000)
             End If
         End If
         Exit Sub
@@ -455,6 +457,7 @@ ErrHandler:
                     If reg.GetValue("SystemName") = "Tobii ClipOn 50" Then
                         reg.SetValue("SystemName", "Tobii x50")
                     End If
+                    reg.Close()
                 Next
 
 
@@ -471,6 +474,7 @@ ErrHandler:
                     ' A Byte array is written as a binary registry value. It is written only where
                     ' MapParams does not already exist.
                     If reg.GetValue("MapParams") Is Nothing Then reg.SetValue("MapParams", MapParams)
+                    reg.Close()
                 Next
 
 
@@ -610,6 +614,7 @@ CleanUp:
         reg1750B.Close()
         regX50.Close()
         reg2150.Close()
+        regMyTobii.Close()
     End Sub
 
     Private Sub Log(ByVal str As String)
@@ -646,13 +651,13 @@ ErrHandlerIgnore:
                 lngReturnValue = DeleteService(lngSvc)
                 'If there was an error, trap it
                 If lngReturnValue = 0 Then
-                    lngErr = GetLastError
+                    lngErr = Marshal.GetLastWin32Error()
                     Log("Could not delete service, reason " & lngErr)
                 End If
                 CloseServiceHandle(lngSvc)    ' Close the service handle
                 CloseServiceHandle(lngSCM)    ' Close the service control manager
             Else        'OpenService failed
-                lngErr = GetLastError
+                lngErr = Marshal.GetLastWin32Error()
                 ' 1060 is the Win32 code for a service that does not exist, so a service that is
                 ' already gone is not logged as a failure.
                 If lngErr <> 1060 Then 'This error occurs when there is no service installed with this name (probably already removed...)
@@ -661,7 +666,7 @@ ErrHandlerIgnore:
                 CloseServiceHandle(lngSCM)
             End If
         Else
-            Log("Failed to open Service Manager, reason " & GetLastError)
+            Log("Failed to open Service Manager, reason " & Marshal.GetLastWin32Error())
         End If
     End Sub
 #End Region

@@ -23,7 +23,7 @@ Public Class InstallerTests
         Dim service As String() = File.ReadAllLines(ServiceFile)
         Assert.Contains("Status=Running", service)
         Assert.Contains("StartType=auto", service)
-        Assert.Contains("BinPath=" & TargetDir & "TETServer.exe", service)
+        Assert.Contains("BinPath=""" & TargetDir & "TETServer.exe""", service)
         Assert.Contains("Description=Eye Tracker Server", service)
         Assert.Equal("321", TETServer().GetValue("InterfaceVersion"))
         Assert.Equal(4, TETServer().GetValue("Config"))

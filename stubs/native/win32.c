@@ -2,6 +2,8 @@
  * advapi32's OpenSCManagerA, OpenServiceA, DeleteService and CloseServiceHandle over the store of
  * services that stubs/ServiceProcess reads (SERVICE_STORE, default /var/lib/service-store; one
  * file a service), kernel32's GetLastError, and user32's FindWindowA and SendMessageA over X11.
+ * A failing call also leaves its error in errno, which Mono keeps as the last Win32 error of a
+ * Declare (SetLastError), where Marshal.GetLastWin32Error finds it.
  * Service.dll.config maps advapi32.dll, kernel32 and user32 to this one library. */
 #include <errno.h>
 #include <stdio.h>
@@ -28,7 +30,7 @@ int OpenServiceA(int manager, const char *name, int desired_access)
     snprintf(path, 4096, "%s/%s", store ? store : "/var/lib/service-store", name);
     if (access(path, F_OK) != 0) {
         free(path);
-        last_error = ERROR_SERVICE_DOES_NOT_EXIST;
+        errno = last_error = ERROR_SERVICE_DOES_NOT_EXIST;
         return 0;
     }
     for (i = 0; handles[i]; i++)

@@ -1,6 +1,9 @@
 // Stand-in for Windows' sc.exe: the four calls the service's installer makes, on the store of
 // services that stubs/ServiceProcess reads (one file a service, lines Key=Value).
 //   sc.exe create "<name>" binpath= "<path>"     a new, stopped service, start type demand
+//     (binpath= "\"<path>\"" stores the path in quotes. Mono's Shell passes no quote: each \" reaches this
+//     program as a lone backslash, and a space in the path splits it, so the parts are joined again and
+//     a backslash at either end is read as the quote it stands for.)
 //   sc.exe description "<name>" "<text>"
 //   sc.exe config "<name>" start= demand|auto
 //   sc.exe start "<name>"
@@ -27,8 +30,13 @@ static class Program
                     Console.WriteLine("[SC] CreateService FAILED 1073: The specified service already exists.");
                     return 1073;
                 }
+                string binPath = string.Join(" ", args.Skip(3));
+                if (binPath.Length > 1 && binPath.StartsWith("\\") && binPath.EndsWith("\\"))
+                {
+                    binPath = "\"" + binPath.Substring(1, binPath.Length - 2) + "\"";
+                }
                 Directory.CreateDirectory(ServiceController.Store);
-                File.WriteAllLines(file, new[] { "Status=Stopped", "StartType=demand", "BinPath=" + args[3] });
+                File.WriteAllLines(file, new[] { "Status=Stopped", "StartType=demand", "BinPath=" + binPath });
                 break;
             case "description":
                 Set(file, "Description", args[2]);
