@@ -52,11 +52,11 @@ namespace Controller
         private System.Windows.Forms.Label label10;
         private System.Windows.Forms.NumericUpDown inchDistance;
         private System.Windows.Forms.MainMenu mainMenu1;
-        private System.Windows.Forms.MenuItem menuItem1;
-        private System.Windows.Forms.MenuItem menuItem2;
-        private System.Windows.Forms.MenuItem menuItem3;
-        private System.Windows.Forms.MenuItem menuItem4;
-        private System.Windows.Forms.MenuItem menuItem5;
+        private System.Windows.Forms.MenuItem fileItem;
+        private System.Windows.Forms.MenuItem loadItem;
+        private System.Windows.Forms.MenuItem saveItem;
+        private System.Windows.Forms.MenuItem separatorItem;
+        private System.Windows.Forms.MenuItem exitItem;
         private System.Windows.Forms.OpenFileDialog openFileDialog1;
         private System.Windows.Forms.SaveFileDialog saveFileDialog1;
         private bool update;
@@ -139,11 +139,11 @@ namespace Controller
             this.okButton = new System.Windows.Forms.Button();
             this.cancelButton = new System.Windows.Forms.Button();
             this.mainMenu1 = new System.Windows.Forms.MainMenu();
-            this.menuItem1 = new System.Windows.Forms.MenuItem();
-            this.menuItem2 = new System.Windows.Forms.MenuItem();
-            this.menuItem3 = new System.Windows.Forms.MenuItem();
-            this.menuItem4 = new System.Windows.Forms.MenuItem();
-            this.menuItem5 = new System.Windows.Forms.MenuItem();
+            this.fileItem = new System.Windows.Forms.MenuItem();
+            this.loadItem = new System.Windows.Forms.MenuItem();
+            this.saveItem = new System.Windows.Forms.MenuItem();
+            this.separatorItem = new System.Windows.Forms.MenuItem();
+            this.exitItem = new System.Windows.Forms.MenuItem();
             this.helpItem = new System.Windows.Forms.MenuItem();
             this.openFileDialog1 = new System.Windows.Forms.OpenFileDialog();
             this.saveFileDialog1 = new System.Windows.Forms.SaveFileDialog();
@@ -470,41 +470,41 @@ namespace Controller
             // mainMenu1
             // 
             this.mainMenu1.MenuItems.AddRange(new System.Windows.Forms.MenuItem[] {
-                                                                                      this.menuItem1,
+                                                                                      this.fileItem,
                                                                                       this.helpItem});
             // 
-            // menuItem1
+            // fileItem
             // 
-            this.menuItem1.Index = 0;
-            this.menuItem1.MenuItems.AddRange(new System.Windows.Forms.MenuItem[] {
-                                                                                      this.menuItem2,
-                                                                                      this.menuItem3,
-                                                                                      this.menuItem4,
-                                                                                      this.menuItem5});
-            this.menuItem1.Text = "File";
+            this.fileItem.Index = 0;
+            this.fileItem.MenuItems.AddRange(new System.Windows.Forms.MenuItem[] {
+                                                                                      this.loadItem,
+                                                                                      this.saveItem,
+                                                                                      this.separatorItem,
+                                                                                      this.exitItem});
+            this.fileItem.Text = "File";
             // 
-            // menuItem2
+            // loadItem
             // 
-            this.menuItem2.Index = 0;
-            this.menuItem2.Text = "Load Configuration";
-            this.menuItem2.Click += new System.EventHandler(this.menuItem2_Click);
+            this.loadItem.Index = 0;
+            this.loadItem.Text = "Load Configuration";
+            this.loadItem.Click += new System.EventHandler(this.loadItem_Click);
             // 
-            // menuItem3
+            // saveItem
             // 
-            this.menuItem3.Index = 1;
-            this.menuItem3.Text = "Save Configuration";
-            this.menuItem3.Click += new System.EventHandler(this.menuItem3_Click);
+            this.saveItem.Index = 1;
+            this.saveItem.Text = "Save Configuration";
+            this.saveItem.Click += new System.EventHandler(this.saveItem_Click);
             // 
-            // menuItem4
+            // separatorItem
             // 
-            this.menuItem4.Index = 2;
-            this.menuItem4.Text = "-";
+            this.separatorItem.Index = 2;
+            this.separatorItem.Text = "-";
             // 
-            // menuItem5
+            // exitItem
             // 
-            this.menuItem5.Index = 3;
-            this.menuItem5.Text = "Exit";
-            this.menuItem5.Click += new System.EventHandler(this.menuItem5_Click);
+            this.exitItem.Index = 3;
+            this.exitItem.Text = "Exit";
+            this.exitItem.Click += new System.EventHandler(this.exitItem_Click);
             // 
             // helpItem
             // 
@@ -609,27 +609,27 @@ namespace Controller
             serialKey.Close();
             try {
                 // reading configuration
-                byte[] verArray = (byte[])this.configKey.GetValue("Mapping", new byte[]{8,0,0,0,2,0,0,0,84,1,0,0,48,2,0,0,156,230,255,255,
+                byte[] mappingArray = (byte[])this.configKey.GetValue("Mapping", new byte[]{8,0,0,0,2,0,0,0,84,1,0,0,48,2,0,0,156,230,255,255,
                                                                                      51,1,0,0,100,0,0,0,81,0,0,0});
                 
                 // check if the array is the correct size,
                 // if not create a new longer array with default values and use    that.
-                if (verArray.Length < 32) {
-                    verArray = new byte[]{8,0,0,0,2,0,0,0,84,1,0,0,48,2,0,0,156,230,255,255,
+                if (mappingArray.Length < 32) {
+                    mappingArray = new byte[]{8,0,0,0,2,0,0,0,84,1,0,0,48,2,0,0,156,230,255,255,
                                        51,1,0,0,100,0,0,0,81,0,0,0};
                 }
                 
                 // The Mapping value is read as eight little-endian Int32 fields at 4-byte steps:
                 // size, M, W, H, G, D, Dy, C. Anything shorter than 32 bytes is replaced above so
                 // that every read here stays in range.
-                this.size = BitConverter.ToInt32(verArray,0);
-                this.M =    BitConverter.ToInt32(verArray,4);
-                this.W =    BitConverter.ToInt32(verArray,8);
-                this.H =    BitConverter.ToInt32(verArray,12);
-                this.G =    BitConverter.ToInt32(verArray,16);
-                this.D =    BitConverter.ToInt32(verArray,20);
-                this.Dy =   BitConverter.ToInt32(verArray,24);
-                this.C =    BitConverter.ToInt32(verArray,28);
+                this.size = BitConverter.ToInt32(mappingArray,0);
+                this.M =    BitConverter.ToInt32(mappingArray,4);
+                this.W =    BitConverter.ToInt32(mappingArray,8);
+                this.H =    BitConverter.ToInt32(mappingArray,12);
+                this.G =    BitConverter.ToInt32(mappingArray,16);
+                this.D =    BitConverter.ToInt32(mappingArray,20);
+                this.Dy =   BitConverter.ToInt32(mappingArray,24);
+                this.C =    BitConverter.ToInt32(mappingArray,28);
                 // G holds the complement of the viewing angle in hundredths of a degree. For
                 // example, G = 1234 gives theta = 90 - 12.34 = 77.66 degrees.
                 this.theta.Value = (decimal)(90.0F - this.G/100F);
@@ -836,7 +836,7 @@ namespace Controller
         }
         #endregion
 
-        private void menuItem5_Click(object sender, System.EventArgs e)
+        private void exitItem_Click(object sender, System.EventArgs e)
         {
             DialogResult result = MessageBox.Show("Set current configuration?",
                                                   "",
@@ -858,23 +858,23 @@ namespace Controller
             // FileMode.Create truncates any existing file. The layout is: Int32 version, then four
             // decimals (theta, width cm, height cm, distance cm). readConfigFromFile expects this
             // same order.
-            FileStream inStream = new FileStream(configFile,FileMode.Create);
-            BinaryWriter outStream = new BinaryWriter(inStream);
+            FileStream fileStream = new FileStream(configFile,FileMode.Create);
+            BinaryWriter writer = new BinaryWriter(fileStream);
             try {
                 // FILEVERSION is written first so that readConfigFromFile can refuse files in a
                 // different layout.
-                outStream.Write(FILEVERSION);
-                outStream.Write(this.theta.Value);
-                outStream.Write(this.cmWidth.Value);
-                outStream.Write(this.cmHeight.Value);
-                outStream.Write(this.cmDistance.Value);
+                writer.Write(FILEVERSION);
+                writer.Write(this.theta.Value);
+                writer.Write(this.cmWidth.Value);
+                writer.Write(this.cmHeight.Value);
+                writer.Write(this.cmDistance.Value);
                 // Closing writes the data out, so a full disk fails here too.
-                outStream.Close();
+                writer.Close();
             } catch (System.IO.IOException) {
                 MessageBox.Show("Could not save file. IO Exception occured.","IO Error", 
                     MessageBoxButtons.OK, MessageBoxIcon.Error);
             } finally {
-                inStream.Close();
+                fileStream.Close();
             }
         }
 
@@ -887,8 +887,8 @@ namespace Controller
             int version;
             decimal newTheta, newWidth, newHeight, newDistance;
             bool abort = false;
-            FileStream inStream = new FileStream(configFile,FileMode.Open);
-            BinaryReader outStream = new BinaryReader(inStream);
+            FileStream fileStream = new FileStream(configFile,FileMode.Open);
+            BinaryReader reader = new BinaryReader(fileStream);
             // The current values are kept as fallbacks. Nothing reaches the controls unless all
             // four fields were read.
             newTheta=this.theta.Value;
@@ -897,15 +897,15 @@ namespace Controller
             newDistance=this.cmDistance.Value;
             
             try {
-                version = outStream.ReadInt32();
+                version = reader.ReadInt32();
                 
                 // A version mismatch reads no further, because the layout of an unknown version
                 // cannot be assumed.
                 if (version == FILEVERSION) {
-                    newTheta    =   outStream.ReadDecimal();
-                    newWidth    =   outStream.ReadDecimal();
-                    newHeight   =   outStream.ReadDecimal();
-                    newDistance =   outStream.ReadDecimal();
+                    newTheta    =   reader.ReadDecimal();
+                    newWidth    =   reader.ReadDecimal();
+                    newHeight   =   reader.ReadDecimal();
+                    newDistance =   reader.ReadDecimal();
                 }
                 else {
                     MessageBox.Show("Could not load file. Unknown version number.", "IO Error", 
@@ -925,8 +925,8 @@ namespace Controller
                     MessageBoxButtons.OK, MessageBoxIcon.Error);
                 abort = true;
 			}
-			outStream.Close();
-            inStream.Close();
+			reader.Close();
+            fileStream.Close();
             if (!abort) {
                 // Only width and distance in cm are set here. Their ValueChanged handlers then
                 // update the matching inch controls.
@@ -937,7 +937,7 @@ namespace Controller
             }
         }
 
-        private void menuItem3_Click(object sender, System.EventArgs e)
+        private void saveItem_Click(object sender, System.EventArgs e)
         {
             //open dialog window.
             if(this.saveFileDialog1.ShowDialog() == DialogResult.OK)
@@ -946,7 +946,7 @@ namespace Controller
             }
         }
 
-        private void menuItem2_Click(object sender, System.EventArgs e)
+        private void loadItem_Click(object sender, System.EventArgs e)
         {
             //open dialog window
             if(this.openFileDialog1.ShowDialog() == DialogResult.OK)

@@ -246,7 +246,7 @@ namespace Controller.Tests
                 Open(form =>
                 {
                     Set(form, "cmWidth", 50m);
-                    question = Boxes(() => Click(form, "menuItem5_Click"), answer)[0];
+                    question = Boxes(() => Click(form, "exitItem_Click"), answer)[0];
                     closed = form.DialogResult;
                 });
                 Assert.Equal("Set current configuration?", question);
