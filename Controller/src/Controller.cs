@@ -42,7 +42,7 @@ namespace Controller
         private string errorText;
         private string waitText;
         RegistryKey TETServer;
-        string hwChange = string.Empty;
+        string registryError = string.Empty;
         bool inErrorState = false;
         private string tetVersion;
         private string currentProductName;
@@ -113,8 +113,8 @@ namespace Controller
         /// <summary>
         /// Reads server and connected-product state from HKLM\Software\Tobii\TETServer. A missing
         /// key gives a null from OpenSubKey, and using that null falls into the general catch.
-        /// Every failure is turned into inErrorState plus a hwChange text rather than rethrown.
-        /// hwChange is cleared only when the whole read succeeds.
+        /// Every failure is turned into inErrorState plus a registryError text rather than rethrown.
+        /// registryError is cleared only when the whole read succeeds.
         /// </summary>
         private void updateFromRegistry()
         {
@@ -136,8 +136,8 @@ namespace Controller
                 tetVersion = (string)TETServer.GetValue("Version");
                 RegistryKey connectedProduct = TETServer.OpenSubKey("ConnectedProduct");
 
-                // A missing "state" value reads as 0, which equals NoCableConnected.
-                currentConnectionState = (int)connectedProduct.GetValue("state", 0);
+                // A missing "state" value reads as NoCableConnected.
+                currentConnectionState = (int)connectedProduct.GetValue("state", NoCableConnected);
                 // Product name, revision and serial are read only when a product is fully
                 // connected. In any other state the fields keep whatever values were read last
                 // time.
@@ -157,23 +157,23 @@ namespace Controller
                     configuration.Close();
                 }
                 connectedProduct.Close();
-                hwChange = string.Empty;
+                registryError = string.Empty;
                 inErrorState = false;
             }
             catch (System.IO.IOException)
             {
                 inErrorState = true;
-                hwChange = "The current user does not have administrator privileges.";
+                registryError = "The current user does not have administrator privileges.";
             }
             catch (System.Security.SecurityException)
             {
                 inErrorState = true;
-                hwChange = "The current user does not have administrator privileges.";
+                registryError = "The current user does not have administrator privileges.";
             }
             catch (Exception ex)
             {
                 inErrorState = true;
-                hwChange = "General error (" + ex.Message + ")";
+                registryError = "General error (" + ex.Message + ")";
             }
         }
 
@@ -666,9 +666,9 @@ namespace Controller
             {
                 try
                 {                    
-                    // An empty hwChange means the last registry read succeeded. Otherwise the
+                    // An empty registryError means the last registry read succeeded. Otherwise the
                     // stored error text is shown.
-                    if (hwChange == string.Empty)
+                    if (registryError == string.Empty)
                     {
                         if (currentConnectionState == ProductsConnected)                        
                         {
@@ -754,7 +754,7 @@ namespace Controller
                     {
                         sb.Append("Error: Server not installed!");
                         sb.Append(Environment.NewLine);
-                        sb.Append(hwChange);
+                        sb.Append(registryError);
                     }
                 }
                 catch
@@ -819,7 +819,7 @@ namespace Controller
             // Reading Handle forces the native window to be created even though the form is never
             // shown. Without a handle, WndProc would receive no messages and Quit could never be
             // raised.
-            int sdd = (int)Handle;
+            IntPtr handle = Handle;
         }
 
         /// <summary>
