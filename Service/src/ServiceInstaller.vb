@@ -142,20 +142,20 @@ Imports Microsoft.Win32
 
     'InstallService enables to run a system cmd String with the appropriate arguments
     Private Sub InstallService()
-        Dim TargetFileName, TargetExecName, TargetDir, TargetServiceDesc As String
+        Dim TargetServiceName, TargetExecName, TargetDir, TargetServiceDesc As String
         TargetDir = Context.Parameters("TargetDir")
         TargetExecName = Context.Parameters("ServiceExecName")
         TargetServiceDesc = Context.Parameters("ServiceDesc")
-        TargetFileName = TobiiServiceName
-        ' TargetFileName is the constant service name, so only the three parameters can make this
+        TargetServiceName = TobiiServiceName
+        ' TargetServiceName is the constant service name, so only the three parameters can make this
         ' check fail.
-        If TargetDir = "" Or TargetFileName = "" Or TargetExecName = "" Or TargetServiceDesc = "" Then
+        If TargetDir = "" Or TargetServiceName = "" Or TargetExecName = "" Or TargetServiceDesc = "" Then
             Throw New System.Configuration.Install.InstallException(ExceptionMessageArguments)
         Else
             'Try to connect to sc.exe in TargetDir and pass it arguments. Both paths are quoted, the
             'binpath inside its argument too, because TargetDir may contain spaces.
-            Shell(Chr(34) & TargetDir & "sc.exe" & Chr(34) & " create " & Chr(34) & TargetFileName & Chr(34) & " binpath= " & Chr(34) & "\" & Chr(34) & TargetDir & TargetExecName & "\" & Chr(34) & Chr(34), AppWinStyle.Hide, True, 10000)
-            Shell(Chr(34) & TargetDir & "sc.exe" & Chr(34) & " description " & Chr(34) & TargetFileName & Chr(34) & " " & Chr(34) & TargetServiceDesc & Chr(34), AppWinStyle.Hide, True, 10000)
+            Shell(Chr(34) & TargetDir & "sc.exe" & Chr(34) & " create " & Chr(34) & TargetServiceName & Chr(34) & " binpath= " & Chr(34) & "\" & Chr(34) & TargetDir & TargetExecName & "\" & Chr(34) & Chr(34), AppWinStyle.Hide, True, 10000)
+            Shell(Chr(34) & TargetDir & "sc.exe" & Chr(34) & " description " & Chr(34) & TargetServiceName & Chr(34) & " " & Chr(34) & TargetServiceDesc & Chr(34), AppWinStyle.Hide, True, 10000)
         End If
     End Sub
 #End Region
@@ -262,22 +262,22 @@ ErrHandler:
         ' Errors here, including the InstallException thrown below, are only logged and are not
         ' passed on to the installer.
         On Error GoTo ErrHandler
-        Dim TargetFileName, TargetDir, NewStartOption As String
+        Dim TargetServiceName, TargetDir, NewStartOption As String
         NewStartOption = Context.Parameters("StartOption")
         TargetDir = Context.Parameters("TargetDir")
-        TargetFileName = TobiiServiceName
-        If TargetDir = "" Or TargetFileName = "" Then
+        TargetServiceName = TobiiServiceName
+        If TargetDir = "" Or TargetServiceName = "" Then
             Throw New System.Configuration.Install.InstallException(ExceptionMessageArguments)
         Else
             'Try to connect to sc.exe in TargetDir and pass it arguments.
             If NewStartOption = "" Then 'We need to decide what is desired in terms of start option.
                 Log("Got start option manual")
-                Shell(Chr(34) & TargetDir & "sc.exe" & Chr(34) & " config " & Chr(34) & TargetFileName & Chr(34) & " start= demand", AppWinStyle.Hide, True, 10000)
+                Shell(Chr(34) & TargetDir & "sc.exe" & Chr(34) & " config " & Chr(34) & TargetServiceName & Chr(34) & " start= demand", AppWinStyle.Hide, True, 10000)
             Else
                 Log("Got start option auto")
-                Shell(Chr(34) & TargetDir & "sc.exe" & Chr(34) & " config " & Chr(34) & TargetFileName & Chr(34) & " start= auto", AppWinStyle.Hide, True, 10000)
+                Shell(Chr(34) & TargetDir & "sc.exe" & Chr(34) & " config " & Chr(34) & TargetServiceName & Chr(34) & " start= auto", AppWinStyle.Hide, True, 10000)
                 Log("Starting the service")
-                Shell(Chr(34) & TargetDir & "sc.exe" & Chr(34) & " start " & Chr(34) & TargetFileName & Chr(34) & " ", AppWinStyle.Hide, True, 10000)
+                Shell(Chr(34) & TargetDir & "sc.exe" & Chr(34) & " start " & Chr(34) & TargetServiceName & Chr(34) & " ", AppWinStyle.Hide, True, 10000)
             End If
         End If
         Exit Sub
@@ -436,7 +436,7 @@ ErrHandler:
                 'Remove regX50 from prev "80" settings (80 was regX50..changed for unknown reason when regX50 was added)
                 'ClipOn5 (80) (not in use should be deleted this key.)
 
-                Registry.LocalMachine.DeleteSubKeyTree(TETMasterKey & "\" & 5) 'Delete clipon5 registry values from version <=317 (was never used.)
+                Registry.LocalMachine.DeleteSubKeyTree(TETMasterKey & "\" & hw_ClipOn5) 'Delete clipon5 registry values from version <=317 (was never used.)
                 ' This also catches values set to 45 by the 316 step in this same run.
                 If reg1750B.GetValue("CameraGain") = 45 Then reg1750B.SetValue("CameraGain", 40)
                 If regX50.GetValue("CameraGain") = 45 Then regX50.SetValue("CameraGain", 40)
@@ -508,7 +508,6 @@ ErrHandler:
                             CameraFlip = 0
                             SystemName = "Tobii ET17"
                             Mode = 0
-                            MapParams = MapParams
                         Case hw_1750A
                             reg = reg1750A
                             SystemValue = 2
@@ -518,7 +517,6 @@ ErrHandler:
                             CameraFlip = 0
                             SystemName = "Tobii 1750A"
                             Mode = 0
-                            MapParams = MapParams
                         Case hw_1750B
                             reg = reg1750B
                             SystemValue = 3
@@ -528,7 +526,6 @@ ErrHandler:
                             CameraFlip = 0
                             SystemName = "Tobii 1750"
                             Mode = 0
-                            MapParams = MapParams
                         Case hw_x50
                             reg = regX50
                             SystemValue = 4
@@ -538,8 +535,7 @@ ErrHandler:
                             CameraFlip = 0
                             SystemName = "Tobii x50"
                             Mode = 0
-                            MapParams = MapParams
-                        Case 5
+                        Case hw_2150
                             reg = reg2150
                             SystemValue = 5
                             CameraGain = 45
@@ -548,8 +544,7 @@ ErrHandler:
                             CameraFlip = 0
                             SystemName = "Tobii 2150"
                             Mode = 0
-                            MapParams = MapParams
-                        Case 6
+                        Case hw_MyTobii
                             reg = regMyTobii
                             SystemValue = 6
                             CameraGain = 40
@@ -558,7 +553,6 @@ ErrHandler:
                             CameraFlip = 0
                             SystemName = "MyTobii"
                             Mode = 0
-                            MapParams = MapParams
                     End Select
                     If reg.GetValue("System") Is Nothing Then reg.SetValue("System", SystemValue)
                     If reg.GetValue("SystemName") Is Nothing Then reg.SetValue("SystemName", SystemName)
