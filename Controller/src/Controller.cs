@@ -105,7 +105,7 @@ namespace Controller
                 // that escapes the message loop ends up here, and Main then returns.
                 if (ex.Message != null)
                 {
-                    MessageBox.Show("An exception occured in Controller.exe: " + Environment.NewLine + ex.Message.ToString() + ex.StackTrace);
+                    MessageBox.Show("An exception occured in Controller.exe: " + Environment.NewLine + ex.Message + ex.StackTrace);
                 }
             }
         }
