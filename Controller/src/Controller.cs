@@ -612,7 +612,7 @@ namespace Controller
             RegistryKey currentSerialRegKey = TETServer.OpenSubKey(currentSerial);               
             RegistryKey configuration = currentSerialRegKey.OpenSubKey("Configuration", true);
 
-            int infantAddOnEnabled = (int)configuration.GetValue("InfantAddOnEnabled", InfantAddOnModeAuto);
+            int infantAddOnEnabled;
 
             if (sender == menu.MenuItems[infantAddOnIdx].MenuItems[infantAddOnEnabledIdx])
             {
